@@ -11,7 +11,7 @@ Public Class Instalador
     Public Const Editor As String = "NorvoVia"
     Public Const Exe As String = "NorvoVia_Software.exe"
     Public Const ClaveRegistro As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall\NorvoViaLab"
-    Private Const UrlRuntime As String = "https://aka.ms/dotnet/10.0/windowsdesktop-runtime-win-x64.exe"
+    Private Shared ReadOnly UrlRuntime As String = If(Environment.GetEnvironmentVariable("NORVOVIA_URL_RUNTIME"), "https://aka.ms/dotnet/10.0/windowsdesktop-runtime-win-x64.exe")
 
     Private Shared ReadOnly Primario As Color = Color.FromArgb(79, 70, 229)
     Private Shared ReadOnly Texto As Color = Color.FromArgb(15, 23, 42)
@@ -399,7 +399,7 @@ Public Class Instalador
                                If flujo Is Nothing Then Throw New Exception("El instalador está incompleto (no contiene el programa).")
                                Using zip As New ZipArchive(flujo, ZipArchiveMode.Read)
                                    Dim total = zip.Entries.Count, i = 0
-                                   Dim raiz As String = Path.GetFullPath(destino).TrimEnd("\"c) & "\"
+                                   Dim raiz As String = Path.GetFullPath(destino).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                                    For Each entrada In zip.Entries
                                        i += 1
                                        Dim ruta = Path.GetFullPath(Path.Combine(destino, entrada.FullName))
