@@ -31,7 +31,7 @@ Public Class PruebasVentana
             Using f As New Instalador()
                 f.Show()
                 Dim fin = Control(Of Label)(f, "¡Instalación completada!")
-                DirectCast(f.Controls.OfType(Of Panel)().SelectMany(Function(p) p.Controls.OfType(Of TextBox)()).First(), TextBox).Text = en.Destino
+                f.Controls.OfType(Of Panel)().SelectMany(Function(p) p.Controls.OfType(Of TextBox)()).Single().Text = en.Destino
                 Control(Of CheckBox)(f, "Crear acceso directo en el escritorio").Checked = False
                 Control(Of CheckBox)(f, "Acepto los términos de uso").Checked = True
                 Control(Of Button)(f, "Instalar").PerformClick()
