@@ -6,11 +6,12 @@ Public Class Entorno
     Public ReadOnly Trabajo As String = Path.Combine(Raiz, "trabajo"), Destino As String = Path.Combine(Raiz, "NorvoVia Lab")
     Public ReadOnly Escritorio As String = Path.Combine(Home, "Desktop")
     Public ReadOnly Datos As String = Path.Combine(Home, ".local", "share", "NorvoVia")
+    Public ReadOnly Runtime As String = Path.Combine(Trabajo, "dotnet", "shared", "Microsoft.WindowsDesktop.App", "10.0.0")
     Public Shared ReadOnly Instalador As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RalraLix.exe")
 
     Public Sub New(Optional conRuntime As Boolean = True)
         For Each d In {Escritorio, Temp, Trabajo} : Directory.CreateDirectory(d) : Next
-        If conRuntime Then Directory.CreateDirectory(Path.Combine(Trabajo, "dotnet", "shared", "Microsoft.WindowsDesktop.App", "10.0.0"))
+        If conRuntime Then Directory.CreateDirectory(Runtime)
     End Sub
 
     ''' <summary>Ejecuta exe con args y espera también a los procesos que lance (heredan su salida).</summary>
@@ -26,8 +27,8 @@ Public Class Entorno
         End Using
     End Function
 
-    Public Function Instalar(Optional extra As String = "") As Integer
-        Return Ejecutar(Instalador, $"/S ""/D={Destino}"" {extra}")
+    Public Function Instalar(Optional extra As String = "", Optional urlRuntime As String = Nothing) As Integer
+        Return Ejecutar(Instalador, $"/S ""/D={Destino}"" {extra}", urlRuntime)
     End Function
 
     ''' <summary>Valores de la clave de desinstalación en el registro de Mono de este HOME (Nothing si no está).</summary>

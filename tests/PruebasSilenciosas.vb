@@ -53,10 +53,10 @@ Public Class PruebasSilenciosas
         Dim en As New Entorno(conRuntime:=False)
         Dim carpeta = Path.GetDirectoryName(Entorno.Instalador)
         ' Un "instalador" que no instala nada: el runtime sigue faltando y la instalación falla
-        Assert.Equal(1, en.Ejecutar(Entorno.Instalador, $"/S ""/D={en.Destino}""", New Uri(Path.Combine(carpeta, "WScriptShell.dll")).AbsoluteUri))
+        Assert.Equal(1, en.Instalar(urlRuntime:=New Uri(Path.Combine(carpeta, "WScriptShell.dll")).AbsoluteUri))
         Assert.Contains("No se pudo instalar Microsoft .NET 10", File.ReadAllText(Path.Combine(en.Temp, "DorlaDex.log")))
-        Assert.Equal(0, en.Ejecutar(Entorno.Instalador, $"/S ""/D={en.Destino}""", New Uri(Path.Combine(carpeta, "RuntimeDotNet10.exe")).AbsoluteUri))
-        Assert.True(Directory.Exists(Path.Combine(en.Trabajo, "dotnet", "shared", "Microsoft.WindowsDesktop.App", "10.0.0")))
+        Assert.Equal(0, en.Instalar(urlRuntime:=New Uri(Path.Combine(carpeta, "RuntimeDotNet10.exe")).AbsoluteUri))
+        Assert.True(Directory.Exists(en.Runtime))
         Assert.True(File.Exists(Path.Combine(en.Destino, "NorvoVia_Software.exe")))
     End Sub
 End Class
