@@ -222,15 +222,17 @@ Public Class Instalador
                 g.DrawIcon(ic, New Rectangle(30, 40, 64, 64))
             End Using
         End If
-        TextRenderer.DrawText(g, NombreApp, New Font("Segoe UI Semibold", 15.0!), New Point(28, 116), Color.White)
-        TextRenderer.DrawText(g, "Versión " & version, New Font("Segoe UI", 9.5!), New Point(30, 148), Color.FromArgb(199, 210, 254))
-        Dim y As Integer = 210
-        For Each f In {"Recepción con fotos y checklist", "Avisos por WhatsApp", "Inventario, ventas y caja", "Reportes y actualizaciones"}
-            TextRenderer.DrawText(g, "✓  " & f, New Font("Segoe UI", 9.5!), New Point(30, y), Color.FromArgb(224, 231, 255))
-            y += 28
-        Next
-        TextRenderer.DrawText(g, "© " & DateTime.Now.Year & " NorvoVia", New Font("Segoe UI", 8.5!),
-                              New Point(30, area.Height - 34), Color.FromArgb(165, 180, 252))
+        Using fuenteNombre As New Font("Segoe UI Semibold", 15.0!), fuenteTexto As New Font("Segoe UI", 9.5!), fuentePie As New Font("Segoe UI", 8.5!)
+            TextRenderer.DrawText(g, NombreApp, fuenteNombre, New Point(28, 116), Color.White)
+            TextRenderer.DrawText(g, "Versión " & version, fuenteTexto, New Point(30, 148), Color.FromArgb(199, 210, 254))
+            Dim y As Integer = 210
+            For Each f In {"Recepción con fotos y checklist", "Avisos por WhatsApp", "Inventario, ventas y caja", "Reportes y actualizaciones"}
+                TextRenderer.DrawText(g, "✓  " & f, fuenteTexto, New Point(30, y), Color.FromArgb(224, 231, 255))
+                y += 28
+            Next
+            TextRenderer.DrawText(g, "© " & DateTime.Now.Year & " NorvoVia", fuentePie,
+                                  New Point(30, area.Height - 34), Color.FromArgb(165, 180, 252))
+        End Using
     End Sub
 
     Private Shared Function Terminos() As String
@@ -310,7 +312,7 @@ Public Class Instalador
                 Try
                     If Directory.Exists(carpeta) Then Directory.Delete(carpeta, True)
                     Exit For
-                Catch
+                Catch When intento < 15
                     Threading.Thread.Sleep(700)
                 End Try
             Next
@@ -335,7 +337,8 @@ Public Class Instalador
                                NombreApp, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button2) = DialogResult.Yes)) Then
                 Try
                     Directory.Delete(datos, True)
-                Catch
+                Catch ex As Exception
+                    If Not silencioso Then MessageBox.Show("No se pudieron eliminar tus datos: " & ex.Message, NombreApp, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End Try
             End If
 
