@@ -29,7 +29,7 @@ Public Class Instalador
     Public Shared Sub Main(ByVal args As String())
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
-        ServicePointManager.SecurityProtocol = CType(3072 Or 12288, SecurityProtocolType) ' TLS 1.2 / 1.3
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
         Dim silencioso As Boolean = args.Any(Function(a) a.Equals("/S", StringComparison.OrdinalIgnoreCase))
 
         ' Modo desinstalación
