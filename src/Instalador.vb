@@ -109,10 +109,10 @@ Public Class Instalador
         Return b
     End Function
 
-    Private Sub Titulo(p As Panel, t As String, sub_ As String)
+    Private Sub Titulo(p As Panel, t As String, subtitulo As String)
         p.Controls.Add(New Label With {.Text = t, .Font = New Font("Segoe UI Semibold", 17.0!), .ForeColor = Texto,
                                        .AutoSize = True, .Location = New Point(36, 30)})
-        p.Controls.Add(New Label With {.Text = sub_, .Font = New Font("Segoe UI", 10.0!), .ForeColor = Suave,
+        p.Controls.Add(New Label With {.Text = subtitulo, .Font = New Font("Segoe UI", 10.0!), .ForeColor = Suave,
                                        .Location = New Point(38, 72), .Size = New Size(470, 44)})
     End Sub
 
@@ -296,12 +296,12 @@ Public Class Instalador
             ' Esperar a que se cierre el programa y liberar archivos
             For Each p In Process.GetProcessesByName(Path.GetFileNameWithoutExtension(Exe))
                 Try
-                    Dim mio As String = ""
+                    Dim rutaProceso As String = ""
                     Try
-                        mio = p.MainModule.FileName
+                        rutaProceso = p.MainModule.FileName
                     Catch
                     End Try
-                    If mio <> "" AndAlso mio.StartsWith(Path.GetFullPath(carpeta), StringComparison.OrdinalIgnoreCase) Then
+                    If rutaProceso <> "" AndAlso rutaProceso.StartsWith(Path.GetFullPath(carpeta), StringComparison.OrdinalIgnoreCase) Then
                         p.Kill() : p.WaitForExit(5000)
                     End If
                 Catch
@@ -362,14 +362,14 @@ Public Class Instalador
         ' 1) Runtime .NET 10
         If Not RuntimeInstalado() Then
             progreso("Descargando componente de Microsoft .NET 10...", 0, "Es necesario una sola vez (≈55 MB).")
-            Dim rinstaller = Path.Combine(Path.GetTempPath(), "windowsdesktop-runtime-10-x64.exe")
+            Dim instaladorRuntime = Path.Combine(Path.GetTempPath(), "windowsdesktop-runtime-10-x64.exe")
             Using wc As New WebClient()
                 AddHandler wc.DownloadProgressChanged,
                     Sub(s, e) progreso(Nothing, e.ProgressPercentage, $"{e.BytesReceived / 1048576:0.0} MB de {e.TotalBytesToReceive / 1048576:0.0} MB")
-                Await wc.DownloadFileTaskAsync(New Uri(UrlRuntime), rinstaller)
+                Await wc.DownloadFileTaskAsync(New Uri(UrlRuntime), instaladorRuntime)
             End Using
             progreso("Instalando .NET 10 (acepta el permiso de Windows)...", 100, "")
-            Dim proc As Process = Process.Start(New ProcessStartInfo(rinstaller, "/install /quiet /norestart") With {.UseShellExecute = True, .Verb = "runas"})
+            Dim proc As Process = Process.Start(New ProcessStartInfo(instaladorRuntime, "/install /quiet /norestart") With {.UseShellExecute = True, .Verb = "runas"})
             Await Task.Run(Sub() proc.WaitForExit())
             If Not RuntimeInstalado() Then
                 Throw New Exception("No se pudo instalar Microsoft .NET 10 Desktop Runtime. Descárgalo desde https://dotnet.microsoft.com/download/dotnet/10.0 e inténtalo de nuevo.")
@@ -379,12 +379,12 @@ Public Class Instalador
         ' 2) Cerrar el programa si está abierto (instalación sobre una versión anterior)
         For Each p In Process.GetProcessesByName(Path.GetFileNameWithoutExtension(Exe))
             Try
-                Dim mio As String = ""
+                Dim rutaProceso As String = ""
                 Try
-                    mio = p.MainModule.FileName
+                    rutaProceso = p.MainModule.FileName
                 Catch
                 End Try
-                If mio <> "" AndAlso mio.StartsWith(Path.GetFullPath(destino), StringComparison.OrdinalIgnoreCase) Then
+                If rutaProceso <> "" AndAlso rutaProceso.StartsWith(Path.GetFullPath(destino), StringComparison.OrdinalIgnoreCase) Then
                     If Not confirmarCierre() Then Throw New OperationCanceledException()
                     p.CloseMainWindow() : If Not p.WaitForExit(5000) Then p.Kill()
                 End If
